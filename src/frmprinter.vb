@@ -106,7 +106,7 @@ Public Class frmprinter
 
         End With
     End Sub
-    Private Sub PDFPrinter_OnDocSpooled(ByVal JobID As Integer, ByVal lpszDocName As String, ByVal lpszAppName As String)
+    Private Sub PDFPrinter_OnDocSpooled(ByVal JobID As Integer, ByVal lpszDocName As String, ByVal lpszAppName As String) Handles PDFPrinter.OnDocSpooled
 
         writetrace(Now.ToString, "PDFPrinter.OnDocSpooled : " & PathFileSave & " - " & TypeSave)
 
@@ -120,7 +120,7 @@ Public Class frmprinter
         End If
     End Sub
 
-    Private Sub PDFPrinter_OnFileSaved(ByVal JobID As Integer, ByVal lpszFileName As String)
+    Private Sub PDFPrinter_OnFileSaved(ByVal JobID As Integer, ByVal lpszFileName As String) Handles PDFPrinter.OnFileSaved
         ' Connect's handler releases the printer and factory and drops this form, so nothing here
         ' may use them after this line.
         RaiseEvent frmfilesaved()
