@@ -40,6 +40,7 @@ Public Class ConnectTests
         printerName = CreateObject("GeneratePdf5.Connect").createpdf("", "Overwrite")
         Assert.Throws(Of IOException)(Function() Spooler.PrintLines(printerName, "report", "line"))
         Assert.Equal("old", File.ReadAllText(Path.Combine(folder, "report.pdf")))
+        ' The printer stays: printing to it again meets the same file, not a missing printer.
         Assert.Throws(Of IOException)(Function() Spooler.PrintLines(printerName, "report", "line"))
     End Sub
 
