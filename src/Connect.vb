@@ -73,10 +73,10 @@ Public Class Connect
             Dim msgtrace As String = ""
 
             msgtrace = "*************************"
-            msgtrace = msgtrace & "Message : " & Chr(13) & Chr(10) & msg & Chr(13) & Chr(10) & infosuplem
+            msgtrace = msgtrace & "Message : " & vbCrLf & msg & vbCrLf & infosuplem
 
             If Len(infosuplem) > 0 Then
-                msgtrace += Chr(13) & Chr(10)
+                msgtrace += vbCrLf
             End If
 
             msgtrace += "*************************"
